@@ -308,6 +308,7 @@ Public Class Terminal
                 'Timed out
                 If indata = String.Empty Then
                     RaiseEvent OnLogMessage("Did not receie the transaction response")
+                    RaiseEvent OnNoResponse()
                     Exit For
                 Else
 
