@@ -58,6 +58,9 @@ Public Class Terminal
         ' 9600 baud, 8 data bits, no parity, one stop bit, no flow control.
         Device = New SerialPort(COMPort, 9600, Parity.None, 8, StopBits.One)
         Device.Handshake = Handshake.None
+        ' Latin1 reads each byte as the character of the same value, so BCD and LRC bytes of 0x80 or
+        ' more are not turned into "?".
+        Device.Encoding = Encoding.Latin1
 
     End Sub
 
@@ -170,8 +173,10 @@ Public Class Terminal
         OptionalParam1 = "40"
 
 
-        'Remove the . from amount
-        Amount = Amount.Replace(".", "")
+        'Remove the . from amount after padding it to two decimals: "12.5" becomes "1250" and "12"
+        'becomes "1200"
+        If Not Amount.Contains(".") Then Amount &= "."
+        Amount = Amount.PadRight(Amount.IndexOf(".") + 3, "0"c).Replace(".", "")
 
         'Covert to strinbuilder for appending
         AmountBuilder = New StringBuilder(Amount)
@@ -182,9 +187,8 @@ Public Class Terminal
 
 
 
-        ' The digits are right-aligned into 12 zeros: "12.50" becomes "000000001250". The dot is
-        ' dropped without adjusting decimals, so "12.5" becomes 125. More than 12 digits makes
-        ' index negative and throws.
+        ' The digits are right-aligned into 12 zeros: "12.50" becomes "000000001250". More than 12
+        ' digits makes index negative and throws.
         For i As Integer = 0 To Amount.Length - 1
             TempAmount(index) = AmountBuilder(i)
             index += 1
@@ -283,7 +287,7 @@ Public Class Terminal
 
                     ' Expected frame length is the BCD data length plus 5 framing bytes (STX, two
                     ' length bytes, ETX, LRC). A length of 00 52 gives 57.
-                    ByteTerminater = ConvertBCDToInt(Encoding.ASCII.GetBytes(indata.ToCharArray, 1, 2)) + 5
+                    ByteTerminater = ConvertBCDToInt(Encoding.Latin1.GetBytes(indata.ToCharArray, 1, 2)) + 5
 
                 End If
 
@@ -298,7 +302,7 @@ Public Class Terminal
                     If ByteTerminater = 0 And indata <> String.Empty Then
                         ' Computed once, from the first data to arrive, while ByteTerminater is
                         ' still 0.
-                        ByteTerminater = ConvertBCDToInt(Encoding.ASCII.GetBytes(indata.ToCharArray, 1, 2)) + 5
+                        ByteTerminater = ConvertBCDToInt(Encoding.Latin1.GetBytes(indata.ToCharArray, 1, 2)) + 5
                     End If
                 End While
 
@@ -678,8 +682,8 @@ Public Class Terminal
             ' Loop thrught all fields
             For Each item As String In ResponseString
 
-                'Field Type - first 2 bytes
-                HexKey = item.Substring(0, 2)
+                'Field Type - first 2 bytes (fewer in the ETX and LRC tail, which an LRC of 1c splits)
+                HexKey = Left(item, 2)
 
                 ' Each later segment starts with its two-character type and two length bytes, so
                 ' data begins at index 4. Keys are compared as exact text, so "D0" does not match

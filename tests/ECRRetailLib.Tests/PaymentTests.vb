@@ -40,21 +40,24 @@ Public Class PaymentTests
         Return m_Events.Where(Function(e) e.Split(" "c)(0) = name).Count()
     End Function
 
-    Private Function PayAtStandIn(ByVal terminalEnd As IO.Ports.SerialPort) As Boolean
+    Private Function PayAtStandIn(ByVal terminalEnd As IO.Ports.SerialPort, ByVal amount As String) As Boolean
         Dim answering = Task.Run(Sub() StandIn.AnswerRequest(terminalEnd))
-        PayAtStandIn = m_Ecr.MakePayment("12.50", Terminal.ETransactionType.NETSPay, m_EcrEnd)
+        PayAtStandIn = m_Ecr.MakePayment(amount, Terminal.ETransactionType.NETSPay, m_EcrEnd)
         answering.Wait()
     End Function
 
     <Fact>
     Public Sub MakePaymentTakesThePaymentOnTheTerminal()
         Using terminalEnd = StandIn.OpenPort(m_TerminalEnd)
-            Assert.True(PayAtStandIn(terminalEnd))
+            Assert.True(PayAtStandIn(terminalEnd, "12.50"))
+            ' One decimal digit or none asks for the same sum: 12.5 as 12.50 and 12 as 12.00.
+            Assert.True(PayAtStandIn(terminalEnd, "12.5"))
+            Assert.True(PayAtStandIn(terminalEnd, "12"))
         End Using
 
-        Dim request As String = "000000000000" & "28" & "000" & ChrW(&H1C) &
-            "40" & ChrW(0) & ChrW(&H12) & "000000001250" & ChrW(&H1C) & "42" & ChrW(0) & ChrW(&H12) & "000000000000" & ChrW(&H1C)
-        Assert.Equal("OnSendData " & BitConverter.ToString(StandIn.Frame(request)), m_Events.First(Function(e) e.StartsWith("OnSendData")))
+        Dim request = Function(amount As String) "OnSendData " & BitConverter.ToString(StandIn.Frame("000000000000" & "28" & "000" & ChrW(&H1C) &
+            "40" & ChrW(0) & ChrW(&H12) & amount & ChrW(&H1C) & "42" & ChrW(0) & ChrW(&H12) & "000000000000" & ChrW(&H1C)))
+        Assert.Equal({request("000000001250"), request("000000001250"), request("000000001200")}, m_Events.Where(Function(e) e.StartsWith("OnSendData")))
         With m_Ecr.TransactionResponse
             Assert.Equal("00", .ResposeCode)
             Assert.Matches("^[0-9]{6}$", .ApprovalCode)
@@ -71,7 +74,7 @@ Public Class PaymentTests
     <Fact>
     Public Sub SendCommandFramesACommandOnThePortOfTheLastPayment()
         Using terminalEnd = StandIn.OpenPort(m_TerminalEnd)
-            PayAtStandIn(terminalEnd)
+            PayAtStandIn(terminalEnd, "12.50")
             Dim reading = Task.Run(Function()
                                        Dim command As String = StandIn.ReadFrame(terminalEnd)
                                        terminalEnd.Write(New Byte() {StandIn.ACK}, 0, 1)
@@ -132,6 +135,22 @@ Public Class PaymentTests
         End Using
         Assert.Equal(1, Count("OnSendNACK"))
         Assert.Equal("APPROVED", m_Ecr.TransactionResponse.ResponseMessage)
+    End Sub
+
+    <Fact>
+    Public Sub AResponseOf80To99BytesIsTaken()
+        Using terminalEnd = StandIn.OpenPort(m_TerminalEnd)
+            Dim answering = Task.Run(Function()
+                                         ' The stand-in's response less its amount field is 85 bytes long: length bytes 00 85.
+                                         Dim response As Byte() = StandIn.Frame(StandIn.BuildResponse(StandIn.ReadFrame(terminalEnd)).Replace("40" & ChrW(0) & ChrW(&H12) & "000000001250" & ChrW(&H1C), ""))
+                                         terminalEnd.Write(New Byte() {StandIn.ACK}, 0, 1)
+                                         Threading.Thread.Sleep(1000)
+                                         terminalEnd.Write(response, 0, response.Length)
+                                         Return terminalEnd.ReadByte()
+                                     End Function)
+            Assert.True(m_Ecr.MakePayment("12.50", Terminal.ETransactionType.NETSPay, m_EcrEnd))
+            Assert.Equal(StandIn.ACK, answering.Result)
+        End Using
     End Sub
 
     <Fact>

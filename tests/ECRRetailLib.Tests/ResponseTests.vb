@@ -31,6 +31,13 @@ Public Class ResponseTests
         frame(20) = frame(20) Xor CByte(1)
         packet = ecr.GetResposnePacket(ecr.ConverToHEX(Encoding.ASCII.GetString(frame)))
         Assert.NotEqual(packet.CalculatedLRC, packet.ReceivedLRC)
+
+        ' An approved response whose LRC is 0x1C, the field separator, decodes all the same.
+        frame = StandIn.Frame(data.Replace("2851", "2800").Replace(ChrW(8) & "APPROVED", ChrW(&H20) & "TRANSACTION APPROVED").Replace("123456", "000003").Replace("NETS", "HSBC"))
+        Assert.Equal(CByte(&H1C), frame.Last())
+        ecr.SetResponseTransactionFields(ecr.ConvertToString(ecr.SeparateAllResponseFields(ecr.ConverToHEX(Encoding.ASCII.GetString(frame)))))
+        Assert.Equal("000003", ecr.TransactionResponse.ApprovalCode)
+        Assert.Equal("HSBC", ecr.TransactionResponse.AquirerName)
     End Sub
 
     <Fact>
