@@ -458,7 +458,7 @@ Public Class Terminal
     Public Function SendCommand(ByVal cmd As String) As Boolean
 
         SendCommand = False
-        Dim ByteCount As Integer
+        Dim AttemptCount As Integer
 
         Dim l As Integer = cmd.Length
 
@@ -507,14 +507,14 @@ Public Class Terminal
             Return False
         End Try
 
-        ByteCount = 0
+        AttemptCount = 0
         m_SimlationRetryCount = 0
 
         ' Leaves only by Return True on ACK or after the third attempt. The worst case is three
         ' 2-second waits plus two 2-second pauses, about 10 seconds.
         Do While 1 = 1
 
-            ByteCount += 1
+            AttemptCount += 1
             m_SimlationRetryCount += 1
 
             Try
@@ -563,7 +563,7 @@ Public Class Terminal
 
                 'we are in a retry loop
                 'Maximum of 3 attempts
-                If ByteCount = 3 Then
+                If AttemptCount = 3 Then
 
                     RaiseEvent OnLogMessage("Maximum retries (3) over. Will not retry further")
 
@@ -573,7 +573,7 @@ Public Class Terminal
                 RaiseEvent OnLogMessage("Waiting 2 seconds before resending command")
                 System.Threading.Thread.Sleep(2000)
 
-                RaiseEvent OnLogMessage("Re sending command (" & ByteCount.ToString & ")")
+                RaiseEvent OnLogMessage("Re sending command (" & AttemptCount.ToString & ")")
                 Try
                     RaiseEvent OnSendData(BitConverter.ToString(arr))
                     indata = String.Empty
