@@ -229,7 +229,7 @@ Public Class Terminal
         Dim ResponseSeparate As String()
         Dim _stopWatch As Stopwatch
         Dim ResponseTimeOut As Integer
-        Dim ByteTerminater As Integer = 0  'Expected response length
+        Dim ExpectedLength As Integer = 0
 
         m_TransactionType = TransactionType
 
@@ -287,22 +287,22 @@ Public Class Terminal
 
                     ' Expected frame length is the BCD data length plus 5 framing bytes (STX, two
                     ' length bytes, ETX, LRC). A length of 00 52 gives 57.
-                    ByteTerminater = ConvertBCDToInt(Encoding.Latin1.GetBytes(indata.ToCharArray, 1, 2)) + 5
+                    ExpectedLength = ConvertBCDToInt(Encoding.Latin1.GetBytes(indata.ToCharArray, 1, 2)) + 5
 
                 End If
 
                 ' Waits until the whole frame is in or the timeout passes. ResponseTimeOut is
                 ' 120000 ms for NETSPay and 60000 ms for FlashPay.
-                While (indata = String.Empty Or indata.Length < ByteTerminater) And _stopWatch.ElapsedMilliseconds < ResponseTimeOut
+                While (indata = String.Empty Or indata.Length < ExpectedLength) And _stopWatch.ElapsedMilliseconds < ResponseTimeOut
 
                     RaiseEvent OnLogMessage("Waiting to receive transaction response...")
 
                     System.Threading.Thread.Sleep(500)
 
-                    If ByteTerminater = 0 And indata <> String.Empty Then
-                        ' Computed once, from the first data to arrive, while ByteTerminater is
+                    If ExpectedLength = 0 And indata <> String.Empty Then
+                        ' Computed once, from the first data to arrive, while ExpectedLength is
                         ' still 0.
-                        ByteTerminater = ConvertBCDToInt(Encoding.Latin1.GetBytes(indata.ToCharArray, 1, 2)) + 5
+                        ExpectedLength = ConvertBCDToInt(Encoding.Latin1.GetBytes(indata.ToCharArray, 1, 2)) + 5
                     End If
                 End While
 
@@ -317,8 +317,8 @@ Public Class Terminal
                 Else
 
                     'Did not receive full packet
-                    If indata.Length < ByteTerminater Then
-                        RaiseEvent OnLogMessage("Invalid Response | Len: " & indata.Length & " | ExpecLen: " & ByteTerminater)
+                    If indata.Length < ExpectedLength Then
+                        RaiseEvent OnLogMessage("Invalid Response | Len: " & indata.Length & " | ExpecLen: " & ExpectedLength)
                         ' indata is kept, so the next attempt goes on waiting for the rest of the
                         ' same frame.
                         Continue For
