@@ -468,8 +468,7 @@ Public Class Terminal
 
         arr(0) = &H2 'STX
         Buffer.BlockCopy(ConvertToBCD(l), 0, arr, 1, 2) 'Length
-        Dim enc = New System.Text.ASCIIEncoding()
-        enc.GetBytes(cmd, 0, l, arr, 3)
+        Encoding.ASCII.GetBytes(cmd, 0, l, arr, 3)
 
         arr(l + 3) = &H3 'ETX
 
