@@ -138,7 +138,7 @@ Public Class Terminal
 
     Private Function ConvertAmountToRequest(ByVal Amount As String) As String
 
-        Dim OptionalParam1, OptionalParam2, AmountToByte, TransactionCode, ExternalRefLen, ReserveBytes, ExternalRefNum, DataToSend, BaseAmountToByte As String
+        Dim OptionalParam1, OptionalParam2, AmountToByte, TransactionCode, ExternalRefLen, ReserveBytes, DataToSend, BaseAmountToByte As String
         Dim TempAmount, AmountBuilder, BaseTempAmount As StringBuilder
 
         Dim OptParam1, CodeData1, CodeData2 As StringBuilder
@@ -152,8 +152,6 @@ Public Class Terminal
         ' FlashPay), "00" and "0".
         ReserveBytes = AmountToByte & TransactionCode & ExternalRefLen & OptionalParam2
 
-
-        ExternalRefNum = String.Empty
 
         'Amount Data
         OptParam1 = New StringBuilder
